@@ -11,7 +11,7 @@ Module Module1
 		Console.WriteLine("This is the default setting")
 		ec.WriteLine("Blue on DarkRed", ExtendedConsole.Color.Blue, ExtendedConsole.Color.DarkRed)
 		Console.WriteLine("This is the default setting")
-		ec.WriteLine("White on DarkGreen", ExtendedConsole.Color.White, ExtendedConsole.Color.Green)
+		ec.WriteLine("White on DarkGreen", ExtendedConsole.Color.White, ExtendedConsole.Color.DarkGreen)
 
 		Console.WriteLine("Setting the colors to Black on Yellow")
 		' These set the buffer's attribute itself, so later plain Console.WriteLine calls keep
