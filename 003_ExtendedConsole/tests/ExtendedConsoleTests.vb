@@ -18,6 +18,14 @@ Public Class ExtendedConsoleTests
     End Sub
 
     <Fact>
+    Public Sub TheTitleThatIsSetIsReadBack()
+        Using ec As New ExtendedConsole()
+            ec.Title = "Welcome to the Extended Console Sample"
+            Assert.Equal("Welcome to the Extended Console Sample", ec.Title)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RowsAndColumnsComeFromTheInclusiveWindowRectangle()
         ' Where the output is no terminal the stand-in gives a window from (0, 0) to (79, 24).
         Using ec As New ExtendedConsole()

@@ -12,6 +12,7 @@
 #include <signal.h>
 #include <stdint.h>
 #include <stdio.h>
+#include <stdlib.h>
 #include <string.h>
 #include <sys/ioctl.h>
 #include <unistd.h>
@@ -34,7 +35,7 @@ typedef int (*CONTROL_HANDLER)(int key);
 enum { CTRL_C = 0, CTRL_BREAK = 1, MAX_HANDLERS = 16, MAX_TITLE = 1024 };
 
 static short attributes = 0x07; /* the console's default, Gray on Black */
-static uint16_t title[MAX_TITLE];
+static char title[MAX_TITLE];
 
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
 static CONTROL_HANDLER handlers[MAX_HANDLERS];
@@ -92,51 +93,38 @@ int GetConsoleScreenBufferInfo(void *handle, BUFFER_INFO *info) {
     return 1;
 }
 
-/* Sends the title to the terminal in UTF-8 as the escape that sets a window's title. */
-static void show_title(void) {
-    char text[MAX_TITLE * 3 + 8] = "\033]0;";
-    size_t n = 4;
-    for (int i = 0; title[i]; i++) {
-        uint32_t c = title[i];
-        if (c >= 0xD800 && c < 0xDC00 && title[i + 1] >= 0xDC00 && title[i + 1] < 0xE000)
-            c = 0x10000 + ((c - 0xD800) << 10) + (title[++i] - 0xDC00);
-        if (c < 0x80) {
-            text[n++] = (char)c;
-        } else if (c < 0x800) {
-            text[n++] = (char)(0xC0 | c >> 6);
-            text[n++] = (char)(0x80 | (c & 0x3F));
-        } else if (c < 0x10000) {
-            text[n++] = (char)(0xE0 | c >> 12);
-            text[n++] = (char)(0x80 | ((c >> 6) & 0x3F));
-            text[n++] = (char)(0x80 | (c & 0x3F));
-        } else {
-            text[n++] = (char)(0xF0 | c >> 18);
-            text[n++] = (char)(0x80 | ((c >> 12) & 0x3F));
-            text[n++] = (char)(0x80 | ((c >> 6) & 0x3F));
-            text[n++] = (char)(0x80 | (c & 0x3F));
-        }
+/*
+ * Mono hands a Visual Basic Declare's ByVal String over as UTF-8 (VBByRefStr), even to a W
+ * function, so the title is kept in UTF-8 and sent to the terminal as the escape that sets a
+ * window's title.
+ */
+int SetConsoleTitleW(const char *value) {
+    snprintf(title, sizeof title, "%s", value);
+    if (isatty(STDOUT_FILENO)) {
+        put(STDOUT_FILENO, "\033]0;", 4);
+        put(STDOUT_FILENO, title, strlen(title));
+        put(STDOUT_FILENO, "\007", 1);
     }
-    text[n++] = '\007';
-    put(STDOUT_FILENO, text, n);
-}
-
-int SetConsoleTitleW(const uint16_t *value) {
-    int n = 0;
-    while (value[n] && n < MAX_TITLE - 1) {
-        title[n] = value[n];
-        n++;
-    }
-    title[n] = 0;
-    if (isatty(STDOUT_FILENO)) show_title();
     return 1;
 }
 
+/* The StringBuilder's buffer is UTF-16: the title is decoded into it. */
 unsigned int GetConsoleTitleW(uint16_t *buffer, int size) {
+    const unsigned char *next = (const unsigned char *)title;
     int n = 0;
     if (size <= 0) return 0;
-    while (title[n] && n < size - 1) {
-        buffer[n] = title[n];
-        n++;
+    while (*next && n < size - 1) {
+        uint32_t c = *next++;
+        int more = c >= 0xF0 ? 3 : c >= 0xE0 ? 2 : c >= 0xC0 ? 1 : 0;
+        if (more) c &= 0x3F >> more;
+        while (more-- > 0 && (*next & 0xC0) == 0x80) c = (c << 6) | (*next++ & 0x3F);
+        if (c >= 0x10000) {
+            if (n + 2 > size - 1) break;
+            buffer[n++] = (uint16_t)(0xD800 + ((c - 0x10000) >> 10));
+            buffer[n++] = (uint16_t)(0xDC00 + ((c - 0x10000) & 0x3FF));
+        } else {
+            buffer[n++] = (uint16_t)c;
+        }
     }
     buffer[n] = 0;
     return n;
@@ -166,7 +154,8 @@ static void keep_signal(int signal_number) {
 
 /*
  * The events are handled on this thread, as the system does: the handlers are called, the
- * latest first, until one returns nonzero; when none does, the default action ends the process.
+ * latest first, until one returns nonzero; when none does, the default action ends the process
+ * through exit, so that Mono still puts the terminal back as it found it.
  */
 static void *dispatch_events(void *unused) {
     struct pollfd events = {event_pipe[0], POLLIN, 0};
