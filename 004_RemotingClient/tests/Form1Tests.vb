@@ -35,7 +35,7 @@ Public Class ClientWindow
         window.BeginInvoke(New MethodInvoker(AddressOf CType(window.Controls(buttonName), Button).PerformClick))
         Dim box As Form = Nothing
         For tries As Integer = 1 To 400
-            If box Is Nothing Then box = OpenMessageBox()
+            box = OpenMessageBox()
             If box IsNot Nothing Then Exit For
             Thread.Sleep(50)
         Next
