@@ -40,9 +40,11 @@ Module Module1
 		Do Until quit
 			Dim tmp As String
 			tmp = Console.ReadLine()
-			' ReadLine gives Nothing at end of input; checking first avoids calling ToUpper on it.
+			' ReadLine gives Nothing at end of input, which ends the loop as Q does.
 			If Not tmp Is Nothing Then
 				If tmp.ToUpper() = "Q" Then quit = True
+			Else
+				quit = True
 			End If
 		Loop
 

@@ -51,13 +51,18 @@ Namespace TimeService
 
     Private Function NetSetTime() As UInt32
 
-      Dim local As String = "\\" & _name & "\\root\\CIMV2"
+      Dim local As String = "\\" & _name & "\root\CIMV2"
       Dim returnvalue As UInt32
       Dim hostName As String = System.Net.Dns.GetHostName()
+      Dim rc As UInt32
 
+      ' Runs NET TIME on this machine (_name) so that it sets its clock from the service's host.
       ' Returns the Process.Create result code, which SetDateTime treats as a failure when it is
-      ' nonzero.
-      Dim rc As UInt32 = WMI.Process.Create(String.Format("NET TIME //{0} /SET /Y", hostName), "", Nothing, returnvalue)
+      ' nonzero. The scope is shared by all machines, so one machine at a time uses it.
+      SyncLock GetType(WMI.Process)
+        WMI.Process.StaticScope = New System.Management.ManagementScope(local)
+        rc = WMI.Process.Create(String.Format("NET TIME \\{0} /SET /Y", hostName), "", Nothing, returnvalue)
+      End SyncLock
 
       Return rc
 

@@ -164,6 +164,7 @@ namespace TimeService
             if (!socket.Connected)
             {
                 Console.WriteLine("时间服务器连接失败！/r错误信息：" + ex, "系统提示");
+                socket.Close();
                 return;
             }
 
@@ -174,12 +175,18 @@ namespace TimeService
             Encoding encoding = Encoding.UTF8;
 
             // Reads until the server closes the connection or the 3-second receive timeout throws.
-            while ((ret = socket.Receive(data, 0, 1024, SocketFlags.None)) > 0)
+            try
             {
-                totalLength += ret;
-                mStringBuilder.Append(encoding.GetString(data, 0, ret));
+                while ((ret = socket.Receive(data, 0, 1024, SocketFlags.None)) > 0)
+                {
+                    totalLength += ret;
+                    mStringBuilder.Append(encoding.GetString(data, 0, ret));
+                }
             }
-            socket.Close();
+            finally
+            {
+                socket.Close();
+            }
             string mString = mStringBuilder.ToString();
             string[] mTime = mString.Split(new[] { ' ' });
             Console.WriteLine(mStringBuilder);

@@ -70,6 +70,7 @@ Namespace TimeService
         LogEvent(String.Format("Unable to Update the Time on the Server. Error : {0}", e.Message), EventLogEntryType.Error)
       Finally
         If Not stream Is Nothing Then stream.Close()
+        client.Close()
       End Try
 
     End Sub

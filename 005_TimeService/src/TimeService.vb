@@ -123,17 +123,22 @@ Namespace TimeService
           sock = server.Accept()
 
           If Not sock Is Nothing Then
-            Trace.WriteLine("Remote socket connection on port 37. AddressFamily = " & sock.RemoteEndPoint.AddressFamily.ToString)
+            ' A client that closes or resets its connection ends only that connection.
+            Try
+              Trace.WriteLine("Remote socket connection on port 37. AddressFamily = " & sock.RemoteEndPoint.AddressFamily.ToString)
 
-            ' The reply is whole seconds since 1900 UTC as four big-endian bytes. For example,
-            ' 3,600 seconds is sent as 00 00 0E 10. Convert.ToUInt32 rounds the fraction and
-            ' throws OverflowException once the count exceeds UInt32.MaxValue.
-            Dim delta As TimeSpan = DateTime.UtcNow.Subtract(New DateTime(1900, 1, 1, 0, 0, 0))
-            Dim datArray() As Byte = BitConverter.GetBytes(Convert.ToUInt32(delta.TotalSeconds))
-            Array.Reverse(datArray)
+              ' The reply is whole seconds since 1900 UTC as four big-endian bytes. For example,
+              ' 3,600 seconds is sent as 00 00 0E 10. Convert.ToUInt32 rounds the fraction and
+              ' throws OverflowException once the count exceeds UInt32.MaxValue.
+              Dim delta As TimeSpan = DateTime.UtcNow.Subtract(New DateTime(1900, 1, 1, 0, 0, 0))
+              Dim datArray() As Byte = BitConverter.GetBytes(Convert.ToUInt32(delta.TotalSeconds))
+              Array.Reverse(datArray)
 
-            sock.Send(datArray)
-            sock.Shutdown(SocketShutdown.Both)
+              sock.Send(datArray)
+              sock.Shutdown(SocketShutdown.Both)
+            Catch e As SocketException
+              Trace.WriteLine("The connection on port 37 failed: " & e.Message)
+            End Try
             sock.Close()
           End If
         Loop

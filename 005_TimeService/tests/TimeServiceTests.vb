@@ -14,15 +14,22 @@ Public Class TimeServiceTests
     End Sub
 
     <Fact>
-    Public Sub AnswersWithWholeSecondsSince1900BigEndian()
-        Using run As New ServiceRun(Nothing, False), client As New TcpClient("127.0.0.1", 37)
-            Dim data(3) As Byte, read As Integer
-            Do While read < 4
-                read += client.GetStream().Read(data, read, 4 - read)
-            Loop
-            Array.Reverse(data)
-            Dim expected As Double = (DateTime.UtcNow - New DateTime(1900, 1, 1)).TotalSeconds
-            Assert.InRange(BitConverter.ToUInt32(data, 0), expected - 2, expected + 2)
+    Public Sub AnswersWithWholeSecondsSince1900BigEndianAfterClientsThatReset()
+        Using run As New ServiceRun(Nothing, False)
+            For resets As Integer = 1 To 20
+                Using reset As New TcpClient("127.0.0.1", 37)
+                    reset.LingerState = New LingerOption(True, 0)
+                End Using
+            Next
+            Using client As New TcpClient("127.0.0.1", 37)
+                Dim data(3) As Byte, read As Integer
+                Do While read < 4
+                    read += client.GetStream().Read(data, read, 4 - read)
+                Loop
+                Array.Reverse(data)
+                Dim expected As Double = (DateTime.UtcNow - New DateTime(1900, 1, 1)).TotalSeconds
+                Assert.InRange(BitConverter.ToUInt32(data, 0), expected - 2, expected + 2)
+            End Using
         End Using
     End Sub
 
@@ -46,8 +53,9 @@ Public Class TimeServiceTests
     Public Sub EachClientGetsTheLocalTimeThroughWmiAndAFailureIsLogged()
         Using run As New ServiceRun({"localhost", "no-such-machine.invalid"}, False)
             Assert.True(run.Logged("Setting Time on Machine localhost"))
-            ' The time server can't be reached here, so only the client reaches WMI.
-            Assert.True(run.Printed("WMI: would"))
+            ' The time server can't be reached here, so only the client reaches WMI. The client
+            ' sets its clock from this machine.
+            Assert.True(run.Printed("WMI: would run NET TIME \\" & Net.Dns.GetHostName() & " /SET /Y on localhost"))
             Assert.True(run.Logged("An Exception was Thrown attempting to Set the Time on no-such-machine.invalid"))
         End Using
     End Sub

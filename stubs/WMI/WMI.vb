@@ -15,6 +15,11 @@ Namespace Global.System.Management
     Public Sub New(ByVal path As String)
       Me.Path = path
     End Sub
+
+    ''' <summary>The machine that the path names, such as name in \\name\root\CIMV2.</summary>
+    Friend Function Machine() As String
+      Return Path.TrimStart("\"c).Split("\"c)(0)
+    End Function
   End Class
 End Namespace
 
@@ -34,7 +39,7 @@ Public Class OperatingSystem
   ''' resolve throws, as WMI does when it can't reach the machine.
   ''' </summary>
   Public Shared Function GetInstances(ByVal scope As System.Management.ManagementScope, ByVal condition As String) As OperatingSystemCollection
-    Dim machine As String = scope.Path.TrimStart("\"c).Split("\"c)(0)
+    Dim machine As String = scope.Machine()
     Net.Dns.GetHostEntry(machine)
     Return New OperatingSystemCollection From {New OperatingSystem(machine)}
   End Function
@@ -53,8 +58,11 @@ Public Class OperatingSystem
 End Class
 
 Public Class Process
+  ''' <summary>The namespace of the machine that Create runs on; Nothing is this machine.</summary>
+  Public Shared Property StaticScope() As System.Management.ManagementScope
+
   Public Shared Function Create(ByVal CommandLine As String, ByVal CurrentDirectory As String, ByVal ProcessStartupInformation As Object, ByRef ProcessID As UInt32) As UInt32
-    Console.WriteLine("WMI: would run {0}", CommandLine)
+    Console.WriteLine("WMI: would run {0} on {1}", CommandLine, If(StaticScope Is Nothing, Environment.MachineName, StaticScope.Machine()))
     ProcessID = 0
     Return 0
   End Function
