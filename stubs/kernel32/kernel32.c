@@ -153,13 +153,27 @@ static void keep_signal(int signal_number) {
 }
 
 /*
- * The events are handled on this thread, as the system does: the handlers are called, the
- * latest first, until one returns nonzero; when none does, the default action ends the process
- * through exit, so that Mono still puts the terminal back as it found it.
+ * Each event is handled on a thread of its own, as the system does, which ends with it, so that
+ * Mono does not wait for it when the program ends: the handlers are called, the latest first,
+ * until one returns nonzero; when none does, the default action ends the process through exit,
+ * so that Mono still puts the terminal back as it found it.
  */
+static void *handle_event(void *event) {
+    int key = (int)(intptr_t)event, handled = 0;
+    CONTROL_HANDLER called[MAX_HANDLERS];
+    pthread_mutex_lock(&lock);
+    int count = handler_count;
+    memcpy(called, handlers, sizeof called);
+    pthread_mutex_unlock(&lock);
+    for (int i = count - 1; i >= 0 && !handled; i--) handled = called[i](key);
+    if (!handled) exit(128 + (key == CTRL_C ? SIGINT : SIGQUIT));
+    return NULL;
+}
+
 static void *dispatch_events(void *unused) {
     struct pollfd events = {event_pipe[0], POLLIN, 0};
     char key;
+    pthread_t thread;
     (void)unused;
     for (;;) {
         int ready = poll(&events, 1, 200);
@@ -169,12 +183,8 @@ static void *dispatch_events(void *unused) {
             pthread_mutex_unlock(&lock);
             continue;
         }
-        CONTROL_HANDLER called[MAX_HANDLERS];
-        int count = handler_count, handled = 0;
-        memcpy(called, handlers, sizeof called);
         pthread_mutex_unlock(&lock);
-        for (int i = count - 1; i >= 0 && !handled; i--) handled = called[i](key);
-        if (!handled) exit(128 + (key == CTRL_C ? SIGINT : SIGQUIT));
+        if (pthread_create(&thread, NULL, handle_event, (void *)(intptr_t)key) == 0) pthread_detach(thread);
     }
     return NULL;
 }
