@@ -56,7 +56,7 @@ Namespace TimeService
       Dim hostName As String = System.Net.Dns.GetHostName()
       Dim rc As UInt32
 
-      ' Runs NET TIME on this machine (_name) so that it sets its clock from the service's host.
+      ' Runs NET TIME on the machine _name names, so that it sets its clock from the service's host.
       ' Returns the Process.Create result code, which SetDateTime treats as a failure when it is
       ' nonzero. The scope is shared by all machines, so one machine at a time uses it.
       SyncLock GetType(WMI.Process)
