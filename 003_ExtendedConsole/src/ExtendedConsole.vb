@@ -113,7 +113,7 @@ Public Class ExtendedConsole
 	Private Function GetConsoleFgColor() As Color
 		Dim attr As Short = 0
 		attr = Attributes
-		attr = attr And &HF
+		attr = attr And ConsoleAttribute.FOREGROUND_MASK
 		Return attr
 	End Function
 
@@ -121,7 +121,7 @@ Public Class ExtendedConsole
 	Private Function GetConsoleBgColor() As Color
 		Dim attr As Short = 0
 		attr = Attributes
-		attr = attr And &HF0
+		attr = attr And ConsoleAttribute.BACKGROUND_MASK
 		' Moves the background nibble down, e.g. &H4E gives &H40, then 4 (DarkRed).
 		Return CType(attr \ &H10, Short)
 	End Function
@@ -131,7 +131,7 @@ Public Class ExtendedConsole
 		Dim attr As Short = 0
 		attr = Attributes
 		' Clears only the foreground nibble, e.g. &H1F with Yellow (&HE) gives &H1E.
-		attr = attr And Not &HF
+		attr = attr And Not ConsoleAttribute.FOREGROUND_MASK
 		attr = attr Or c
 		SetConsoleTextAttribute(outputHandle, attr)
 	End Sub
@@ -140,7 +140,7 @@ Public Class ExtendedConsole
 	Private Sub SetConsoleBgColor(ByVal c As Color)
 		Dim attr As Short = 0
 		attr = Attributes
-		attr = attr And Not &HF0
+		attr = attr And Not ConsoleAttribute.BACKGROUND_MASK
 		' Shifts the colour into the background nibble, e.g. Yellow &HE becomes &HE0.
 		attr = attr Or (c * &H10)
 		SetConsoleTextAttribute(outputHandle, attr)
