@@ -123,7 +123,7 @@ Public Class ExtendedConsole
 		attr = Attributes
 		attr = attr And ConsoleAttribute.BACKGROUND_MASK
 		' Moves the background nibble down, e.g. &H4E gives &H40, then 4 (DarkRed).
-		Return CType(attr \ &H10, Short)
+		Return attr \ &H10
 	End Function
 
 	' Sets the foreground color of the console, without zapping the background
