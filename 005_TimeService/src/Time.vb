@@ -46,7 +46,7 @@ Namespace TimeService
           If bytesRead = 4 Then
             ' Convert to a number
             Array.Reverse(data)
-            remoteTime = Convert.ToDouble(BitConverter.ToUInt32(data, 0))
+            remoteTime = BitConverter.ToUInt32(data, 0)
 
             ' Convert number to a date time.
             ' Since we are only accurate to seconds, ignore milliseconds
