@@ -111,11 +111,11 @@ Namespace TimeService
       Dim sock As Socket
       Try
         ' Setup a server for the Time Protocol (RFC 868). Elapsed # of seconds since Jan 1, 1900
-        Dim remoteEP As New IPEndPoint(Dns.Resolve("127.0.0.1").AddressList(0), 37)
+        Dim localEP As New IPEndPoint(Dns.Resolve("127.0.0.1").AddressList(0), 37)
         server = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         server.Blocking = True
-        server.Bind(remoteEP)
+        server.Bind(localEP)
         server.Listen(10)
 
         Do While True
