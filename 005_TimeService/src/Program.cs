@@ -74,8 +74,7 @@ namespace TimeService
         {
             try
             {
-                // TLS 1.2 (3072) is not named in the .NET 4.0 enum
-                ServicePointManager.SecurityProtocol |= (SecurityProtocolType)3072;
+                ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls12;
                 string url = Get("https://api.m.taobao.com/rest/api3.do?api=mtop.common.getTimestamp");
                 Regex r = new Regex(@"[^0-9]");
                 long time;
