@@ -75,12 +75,12 @@ namespace TimeService
             try
             {
                 ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls12;
-                string url = Get("https://api.m.taobao.com/rest/api3.do?api=mtop.common.getTimestamp");
+                string response = Get("https://api.m.taobao.com/rest/api3.do?api=mtop.common.getTimestamp");
                 Regex r = new Regex(@"[^0-9]");
                 long time;
                 // Keeps only the digits of the fourth comma-separated field, which must be epoch
                 // milliseconds; an empty or non-numeric field falls back to the local clock.
-                if (!long.TryParse(r.Replace(url.Split(',')[3], string.Empty), out time))
+                if (!long.TryParse(r.Replace(response.Split(',')[3], string.Empty), out time))
                 {
                     return DateTime.Now;
                 }
