@@ -208,8 +208,7 @@ namespace TimeService
             st.minute = (short)dt.Minute;
             st.second = (short)dt.Second;
             st.milliseconds = (short)dt.Millisecond;
-            bool rt = SetLocalTime(ref st);
-            return rt;
+            return SetLocalTime(ref st);
         }
     }
 }
