@@ -38,11 +38,11 @@ Module Module1
 		Console.WriteLine(System.Runtime.InteropServices.Marshal.SizeOf(New ExtendedConsole.SMALL_RECT()))
 
 		Do Until quit
-			Dim tmp As String
-			tmp = Console.ReadLine()
+			Dim line As String
+			line = Console.ReadLine()
 			' ReadLine gives Nothing at end of input, which ends the loop as Q does.
-			If Not tmp Is Nothing Then
-				If tmp.ToUpper() = "Q" Then quit = True
+			If Not line Is Nothing Then
+				If line.ToUpper() = "Q" Then quit = True
 			Else
 				quit = True
 			End If
