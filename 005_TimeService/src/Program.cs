@@ -140,7 +140,7 @@ namespace TimeService
 
             Socket socket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
             socket.ReceiveTimeout = 3000;
-            string ex = "";
+            string error = "";
             foreach (string server in serverList)
             {
                 try
@@ -154,15 +154,15 @@ namespace TimeService
                         break;
                     }
                 }
-                catch (Exception eee)
+                catch (Exception e)
                 {
-                    ex = eee.Message;
+                    error = e.Message;
                 }
             }
 
             if (!socket.Connected)
             {
-                Console.WriteLine("时间服务器连接失败！/r错误信息：" + ex, "系统提示");
+                Console.WriteLine("时间服务器连接失败！/r错误信息：" + error, "系统提示");
                 socket.Close();
                 return;
             }
